@@ -14,6 +14,7 @@ Public Class LicenseActivationContext
     Public Property ProductName As String
     Public Property SelectedLicenseKey As String
     Public Property ResponseDocument As Xml.XmlDocument
+    Public Property Url As String = "https://www.licensing-service.example/licensing/available.aspx"
 
     Public ReadOnly Property LicenseCount As Integer
         Get
@@ -38,7 +39,6 @@ Public Class LicenseActivationContext
         ProductNameNode.InnerText = ProductName
         Dim Request As String = RequestDocument.OuterXml
 
-        Dim Url As String = "https://www.licensing-service.example/licensing/available.aspx"
         ' Ensure TLS 1.1 and 1.2 are available for connectivity below, in addition to the default protocols.
         Dim SecurityProtocol As SslProtocols = SslProtocols.Default
         ' SslProtocols and SecurityProtocolType share numeric values, which is what makes the cast
