@@ -1,9 +1,5 @@
 Imports System.Net
-Imports System.Net.Security
-Imports System.Security.Cryptography
-Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Authentication
-Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' Asks the online licensing service which licences an account holds for a product on this machine.
