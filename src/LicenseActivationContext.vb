@@ -36,11 +36,10 @@ Public Class LicenseActivationContext
         Dim Request As String = RequestDocument.OuterXml
 
         ' Ensure TLS 1.1 and 1.2 are available for connectivity below, in addition to the default protocols.
-        Dim SecurityProtocol As SslProtocols = SslProtocols.Default
         ' SslProtocols and SecurityProtocolType share numeric values, which is what makes the cast
-        ' on the next line valid. The setting is process-wide and affects every later connection
+        ' below valid. The setting is process-wide and affects every later connection
         ' in the application domain.
-        SecurityProtocol = SslProtocolsExtensions.Tls11 Or SslProtocolsExtensions.Tls12 Or SslProtocols.Default
+        Dim SecurityProtocol As SslProtocols = SslProtocolsExtensions.Tls11 Or SslProtocolsExtensions.Tls12 Or SslProtocols.Default
         ServicePointManager.SecurityProtocol = CType(SecurityProtocol, SecurityProtocolType)
 
         Dim HttpRequest As WebRequest = Net.WebRequest.Create(Url)
