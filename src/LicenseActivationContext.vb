@@ -56,13 +56,13 @@ Public Class LicenseActivationContext
 
         Dim HttpResponse As WebResponse = HttpRequest.GetResponse()
         Dim ResponseReader As New IO.StreamReader(HttpResponse.GetResponseStream())
-        Dim ResponseStream As String = ResponseReader.ReadToEnd()
+        Dim ResponseText As String = ResponseReader.ReadToEnd()
         HttpResponse.Close()
 
         ResponseDocument = New Xml.XmlDocument
         ' With no resolver, DTDs and external entities in the response are not fetched.
         ResponseDocument.XmlResolver = Nothing
-        ResponseDocument.LoadXml(ResponseStream)
+        ResponseDocument.LoadXml(ResponseText)
         ' Returns False only when the response contains an AuthenticationFailure element. Network
         ' and XML errors propagate as exceptions.
         Return (ResponseDocument.SelectNodes("//AuthenticationFailure").Count = 0)
