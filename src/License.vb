@@ -45,7 +45,7 @@ Public Class License
     ''' Stays 0 until IsActivated is first read, so LoadResultMessage gives the success text before
     ''' then.
     ''' </summary>
-    Private _LoadResultCode As Integer = 0
+    Private _LoadResultCode As Integer = QuotaAccountingMechanism_Success
     Private _IsEvaluation As Boolean?
     Private _LicenseId As String
     Private _AccountName As String
@@ -263,7 +263,7 @@ Public Class License
 
     Public Sub Activate(ByVal LicenseId As String, ByVal AccountName As String, ByVal AccountPassword As String)
         Dim Result As Integer = ActivateLicenseKey(ProductName, LicenseId, AccountName, AccountPassword)
-        If Result = 0 Then
+        If Result = QuotaAccountingMechanism_Success Then
             ' The cache must be cleared before the fields below are set, otherwise the clear would
             ' wipe them. Storing the supplied ID and account name spares the getters a native
             ' lookup.
