@@ -149,7 +149,7 @@ Public Class License
             End If
             ' Reads as 0 when the product is not activated.
             Dim Value As Integer = 0
-            If _QuotaAllowance.HasValue Then Value = CInt(_QuotaAllowance)
+            If _QuotaAllowance.HasValue Then Value = _QuotaAllowance.Value
 
             Return Value
         End Get
@@ -183,7 +183,7 @@ Public Class License
             If Not _PostofficeAllocationEnabled.HasValue And IsActivated Then
                 _PostofficeAllocationEnabled = License_getPostofficeAllocationEnabled(ProductName)
             End If
-            If _PostofficeAllocationEnabled.HasValue Then Value = CBool(_PostofficeAllocationEnabled)
+            If _PostofficeAllocationEnabled.HasValue Then Value = _PostofficeAllocationEnabled.Value
 
             Return Value
         End Get
