@@ -319,9 +319,6 @@ Public Class License
     Private Function ConvertUnixTimeToDateTime(ByVal UnixTime As Integer) As DateTime
         ' The result has DateTimeKind.Unspecified. For example, 1,000,000,000 gives 2001-09-09
         ' 01:46:40, and negative values give dates before 1970.
-        Dim ValueDateTime As New DateTime(1970, 1, 1)
-        With ValueDateTime
-            Return .AddSeconds(UnixTime)
-        End With
+        Return New DateTime(1970, 1, 1).AddSeconds(UnixTime)
     End Function
 End Class
